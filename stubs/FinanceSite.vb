@@ -41,12 +41,12 @@ Public Module FinanceSite
         Dim 調整後終値 As Double
     End Structure
 
-    Private データファイル As String
+    Private 銘柄 As Dictionary(Of String, 銘柄配列)
     Private ReadOnly INV As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
 
     Sub Main(ByVal args() As String)
         System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance)
-        データファイル = args(1)
+        銘柄 = 銘柄読込(args(1))
         Dim TCPL1 As New System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, CInt(args(0)))
         TCPL1.Start()
         While True
@@ -82,12 +82,11 @@ Public Module FinanceSite
     End Sub
 
     ' Answers by host and path; Nothing (404) for a page the site doesn't have.
-    Public Function ページ(ByVal URL As Uri) As String
+    Private Function ページ(ByVal URL As Uri) As String
         Dim Q As New Dictionary(Of String, String)
         For Each PART As String In URL.Query.TrimStart("?"c).Split("&"c)
             If PART.IndexOf("=") > 0 Then Q(PART.Substring(0, PART.IndexOf("="))) = PART.Substring(PART.IndexOf("=") + 1)
         Next
-        Dim 銘柄 As Dictionary(Of String, 銘柄配列) = 銘柄読込()
         Dim HOST As String = URL.Host.Substring(0, URL.Host.IndexOf("."))
 
         If HOST = "quote" And URL.AbsolutePath = "/l" And Q.ContainsKey("s") Then
@@ -109,15 +108,15 @@ Public Module FinanceSite
         End If
 
         If HOST = "quote" And URL.AbsolutePath = "/q" And Q.ContainsKey("s") And Q.ContainsKey("d") Then
-            Dim KABU As 銘柄配列
-            If Not 市場銘柄(銘柄, Q("s"), KABU) Then Return "<html><body>一致する銘柄はありません。</body></html>"
+            Dim KABU As 銘柄配列 = Nothing
+            If Not 市場銘柄(Q("s"), KABU) Then Return "<html><body>一致する銘柄はありません。</body></html>"
             Return 時価ページ(KABU)
         End If
 
         If HOST = "table" And URL.AbsolutePath = "/t" And Q.ContainsKey("s") And Q.ContainsKey("c") Then
-            Dim KABU As 銘柄配列
+            Dim KABU As 銘柄配列 = Nothing
             Dim DATA As New List(Of 日足配列)
-            If 市場銘柄(銘柄, Q("s"), KABU) Then
+            If 市場銘柄(Q("s"), KABU) Then
                 Dim D1 As Date = DateSerial(Q("c"), Q("a"), Q("b"))
                 Dim D2 As Date = DateSerial(Q("f"), Q("d"), Q("e"))
                 While D2 >= D1
@@ -183,12 +182,12 @@ Public Module FinanceSite
         Return PAGE & "</td></tr></table></body></html>"
     End Function
 
-    Public Function 取引日(ByVal D As Date) As Boolean
+    Private Function 取引日(ByVal D As Date) As Boolean
         Return D.DayOfWeek <> DayOfWeek.Saturday And D.DayOfWeek <> DayOfWeek.Sunday
     End Function
 
     ' A day's prices follow from the base price and the day; days before a split trade at the ratio times that.
-    Public Function 日足(ByVal KABU As 銘柄配列, ByVal D As Date) As 日足配列
+    Private Function 日足(ByVal KABU As 銘柄配列, ByVal D As Date) As 日足配列
         Dim K As Integer = 0
         If KABU.CODE > 9999 Then K = 2
         Dim N As Double = (D.Date - #1/1/2000#).Days
@@ -231,7 +230,7 @@ Public Module FinanceSite
     End Function
 
     ' "CODE.M": the stock, when it is listed on a market of that letter.
-    Private Function 市場銘柄(ByVal 銘柄 As Dictionary(Of String, 銘柄配列), ByVal S As String, ByRef KABU As 銘柄配列) As Boolean
+    Private Function 市場銘柄(ByVal S As String, ByRef KABU As 銘柄配列) As Boolean
         If S.IndexOf(".") < 0 OrElse Not 銘柄.ContainsKey(S.Substring(0, S.IndexOf("."))) Then Return False
         KABU = 銘柄(S.Substring(0, S.IndexOf(".")))
         Dim 市場 As String = KABU.市場名
@@ -242,8 +241,7 @@ Public Module FinanceSite
         Return False
     End Function
 
-    ' Read anew for every page, so that a change to the file shows at once.
-    Public Function 銘柄読込() As Dictionary(Of String, 銘柄配列)
+    Private Function 銘柄読込(ByVal データファイル As String) As Dictionary(Of String, 銘柄配列)
         Dim 銘柄 As New Dictionary(Of String, 銘柄配列)
         For Each DS As String In System.IO.File.ReadAllLines(データファイル, System.Text.Encoding.UTF8)
             If DS.Trim = "" OrElse DS.StartsWith("#") Then Continue For

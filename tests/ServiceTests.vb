@@ -127,7 +127,6 @@ Public Class 業務試験
 
     <Fact>
     Public Sub 時系列は期間の取引日を新しい順に持つ()
-        Dim SYSTEM = F.RUN.ファイル("system\環境設定ファイル.txt")
         For Each D As String() In 一覧()
             Dim ROWS() As String = F.RUN.ファイル(系列名(D(0), D(2)))
             Dim NEWEST As Date = Date.Parse(ROWS(0).Split(","c)(0), JP)
@@ -136,7 +135,7 @@ Public Class 業務試験
             系列一致(F.RUN, D(0), D(2), ROWS)
             If D(0).Length > 4 Then Assert.All(ROWS, Sub(R) Assert.Equal("0", R.Split(","c)(5)))
         Next
-        Assert.NotEqual("2000/11/30", SYSTEM(6).Split(" "c)(0))
+        Assert.NotEqual("2000/11/30", F.RUN.ファイル("system\環境設定ファイル.txt")(6).Split(" "c)(0))
     End Sub
 
     <Fact>
