@@ -142,15 +142,9 @@ Public Module FinanceSite
     End Function
 
     Private Function 時価ページ(ByVal KABU As 銘柄配列) As String
-        Dim D As Date = Today
-        While Not 取引日(D)
-            D = D.AddDays(-1)
-        End While
+        Dim D As Date = 直近取引日(Today)
         Dim P As 日足配列 = 日足(KABU, D)
-        Dim D0 As Date = D.AddDays(-1)
-        While Not 取引日(D0)
-            D0 = D0.AddDays(-1)
-        End While
+        Dim D0 As Date = 直近取引日(D.AddDays(-1))
         Dim PAGE As String = "<html><body>" & vbCrLf
         If Not 取引日(Today) Then PAGE = PAGE & "<p>本日は日本の証券市場はお休みです。</p>" & vbCrLf
         PAGE = PAGE & "<table>" & 値("現在の日時：", Now.ToString("yyyy/MM/dd HH:mm", INV))
@@ -184,6 +178,14 @@ Public Module FinanceSite
 
     Private Function 取引日(ByVal D As Date) As Boolean
         Return D.DayOfWeek <> DayOfWeek.Saturday And D.DayOfWeek <> DayOfWeek.Sunday
+    End Function
+
+    ' The last trading day on or before D.
+    Private Function 直近取引日(ByVal D As Date) As Date
+        While Not 取引日(D)
+            D = D.AddDays(-1)
+        End While
+        Return D
     End Function
 
     ' A day's prices follow from the base price and the day; days before a split trade at the ratio times that.

@@ -72,15 +72,12 @@ Public Class 運転
     End Function
 
     ' Waits until HALLO tells that the list, the info and the series are all done.
-    Public Function 完了待ち() As String
-        Dim A As String = ""
+    Public Sub 完了待ち()
         待つ(Function()
-                 A = 送信("HALLO")
-                 Dim DD() As String = A.Split(","c)
+                 Dim DD() As String = 送信("HALLO").Split(","c)
                  Return DD.Length = 6 AndAlso DD(0) = "1" AndAlso DD(2) = "1" AndAlso DD(4) = "1"
              End Function, 180)
-        Return A
-    End Function
+    End Sub
 
     ' SIGTERM to the mono process; True when the service has ended.
     Public Function 停止() As Boolean
