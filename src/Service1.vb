@@ -111,7 +111,7 @@ Public Class Service1
     Public 環境設定ファイル As String = "環境設定ファイル.txt"
     Public 全銘柄リストァイル As String = "全銘柄リスト.txt"
     Public 銘柄情報ファイル As String = "銘柄情報\銘柄情報.txt"
-    Public 時系列データフォルダ As String = "時系列"
+    Public 時系列データフォルダ As String = ""
     Public 全銘柄数 As Integer
 
     Private THINFO0 As System.Threading.Thread = Nothing
@@ -209,13 +209,13 @@ Public Class Service1
                     WC.Encoding = System.Text.Encoding.GetEncoding(51932)
                     WORKSTRING1 = WC.DownloadString(URL1)
                     WC.Dispose()
+                    I3 = 0
                     Exit Do
                 Catch ER2
                     I3 = I3 + 1
                 End Try
             Loop While I3 > 0 And I3 < 11
 
-            I3 = 0
             NAMESTRING = ""
 
             If WORKSTRING1.IndexOf("は見つかりませんでした。") >= 0 Or I3 > 0 Then
@@ -239,13 +239,13 @@ Public Class Service1
                             WC.Encoding = System.Text.Encoding.GetEncoding(51932)
                             WORKSTRING1 = WC.DownloadString(URL1)
                             WC.Dispose()
+                            I3 = 0
                             Exit Do
                         Catch ER4
                             I3 = I3 + 1
                         End Try
                     Loop While I3 > 0 And I3 < 11
 
-                    I3 = 0
                     If WORKSTRING1.IndexOf("<TITLE>Yahoo! Finance (not found)") >= 0 Or I3 > 0 Then
                     Else
                         WORKSTRING = "【業種分類】"
@@ -279,34 +279,37 @@ Public Class Service1
                                         WC.Encoding = System.Text.Encoding.GetEncoding(51932)
                                         WORKSTRING1 = WC.DownloadString(URL1)
                                         WC.Dispose()
+                                        I3 = 0
                                         Exit Do
                                     Catch ER4
                                         I3 = I3 + 1
                                     End Try
                                 Loop While I3 > 0 And I3 < 11
 
-                                I3 = 0
                                 If WORKSTRING1.IndexOf("一致する銘柄はありません。") >= 0 Or I3 > 0 Then
                                 Else
-                                    WORKSTRING = ">" & MCODE & "<"
-                                    KABU1 = WORKSTRING1.Substring(WORKSTRING1.IndexOf(WORKSTRING) + WORKSTRING.Length)
+                                    Try
+                                        WORKSTRING = ">" & MCODE & "<"
+                                        KABU1 = WORKSTRING1.Substring(WORKSTRING1.IndexOf(WORKSTRING) + WORKSTRING.Length)
 
-                                    WORKSTRING = "<td"
-                                    KABU1 = KABU1.Substring(KABU1.IndexOf(WORKSTRING) + WORKSTRING.Length)
+                                        WORKSTRING = "<td"
+                                        KABU1 = KABU1.Substring(KABU1.IndexOf(WORKSTRING) + WORKSTRING.Length)
 
-                                    WORKSTRING = ">"
-                                    KABU1 = KABU1.Substring(KABU1.IndexOf(WORKSTRING) + WORKSTRING.Length)
-
-                                    WORKSTRING = "</td>"
-                                    JYOHOCODE = KABU1.Substring(0, KABU1.IndexOf(WORKSTRING))
-
-                                    WORKSTRING = ">"
-                                    While JYOHOCODE.IndexOf(WORKSTRING) > 0
-                                        JYOHOCODE = JYOHOCODE.Substring(JYOHOCODE.IndexOf(WORKSTRING) + WORKSTRING.Length)
-                                        WORKSTRING = "<"
-                                        JYOHOCODE = JYOHOCODE.Substring(0, JYOHOCODE.IndexOf(WORKSTRING))
                                         WORKSTRING = ">"
-                                    End While
+                                        KABU1 = KABU1.Substring(KABU1.IndexOf(WORKSTRING) + WORKSTRING.Length)
+
+                                        WORKSTRING = "</td>"
+                                        JYOHOCODE = KABU1.Substring(0, KABU1.IndexOf(WORKSTRING))
+
+                                        WORKSTRING = ">"
+                                        While JYOHOCODE.IndexOf(WORKSTRING) > 0
+                                            JYOHOCODE = JYOHOCODE.Substring(JYOHOCODE.IndexOf(WORKSTRING) + WORKSTRING.Length)
+                                            WORKSTRING = "<"
+                                            JYOHOCODE = JYOHOCODE.Substring(0, JYOHOCODE.IndexOf(WORKSTRING))
+                                            WORKSTRING = ">"
+                                        End While
+                                    Catch ER4
+                                    End Try
                                 End If
                             End If
 
@@ -502,69 +505,72 @@ Public Class Service1
                         WC.Encoding = System.Text.Encoding.GetEncoding(51932)
                         WORKSTRING1 = WC.DownloadString(URL1)
                         WC.Dispose()
+                        JD = 0
                         Exit Do
                     Catch ER2 As Exception
                         JD = JD + 1
                     End Try
                 Loop While JD > 0 And JD < 11
 
-                JD = 0
                 If WORKSTRING1.IndexOf("一致する銘柄は") >= 0 Or JD > 0 Then
                 Else
-                    If I = 1 Then
-                        If WORKSTRING1.IndexOf("日本の証券市場はお休みです。") >= 0 Then
-                            お休みFLG = 1
-                        End If
-                    End If
-
-                    WORKSTRING = ">現在の日時：<" : JISIKA = 文字列取得2(WORKSTRING1, WORKSTRING)
-                    WORKSTRING1 = WORKSTRING1.Substring(WORKSTRING1.IndexOf(WORKSTRING) + WORKSTRING.Length)
-                    WORKSTRING = "ポートフォリオに追加"
                     Try
-                        WORKSTRING1 = WORKSTRING1.Substring(0, WORKSTRING1.IndexOf(WORKSTRING))
-                    Catch ER1 As Exception
-                    End Try
-                    WORKSTRING = ">新規デザイン作成" : WORKSTRING1 = WORKSTRING1.Substring(WORKSTRING1.IndexOf(WORKSTRING) + WORKSTRING.Length)
-                    WORKSTRING = ">取引値<" : NENDOKOUTAI = 文字列取得2(WORKSTRING1, WORKSTRING)
-                    WORKSTRING1 = WORKSTRING1.Substring(WORKSTRING1.IndexOf(WORKSTRING) + WORKSTRING.Length)
-                    WORKSTRING = ">" : WORKSTRING1 = WORKSTRING1.Substring(WORKSTRING1.IndexOf(WORKSTRING) + WORKSTRING.Length)
-                    WORKSTRING = ">" : WORKSTRING1 = WORKSTRING1.Substring(WORKSTRING1.IndexOf(WORKSTRING) + WORKSTRING.Length)
-                    WORKSTRING = "<" : URIKEHAI = WORKSTRING1.Substring(0, WORKSTRING1.IndexOf(WORKSTRING))
-                    WORKSTRING = ">前日終値<" : JYUSANPO = 文字列取得2(WORKSTRING1, WORKSTRING)
-                    WORKSTRING1 = WORKSTRING1.Substring(WORKSTRING1.IndexOf(WORKSTRING) + WORKSTRING.Length)
-                    WORKSTRING = ">出来高<" : URIWAZA = 文字列取得2(WORKSTRING1, WORKSTRING)
-                    WORKSTRING = ">時価総額<" : TANDOKUBAIKAI = 文字列取得2(WORKSTRING1, WORKSTRING)
-                    WORKSTRING = ">始値<" : TANDOKUKOUWARI = 文字列取得2(WORKSTRING1, WORKSTRING)
-                    WORKSTRING = ">高値<" : TANDOKUURIWARI = 文字列取得2(WORKSTRING1, WORKSTRING)
-                    WORKSTRING = ">安値<" : TANDOKUKATUWARI = 文字列取得2(WORKSTRING1, WORKSTRING)
-                    WORKSTRING = ">売気配<" : KIWARIAI = 文字列取得2(WORKSTRING1, WORKSTRING)
-                    WORKSTRING = ">買気配<" : KAIWARIAI = 文字列取得2(WORKSTRING1, WORKSTRING)
-                    If JG = 0 Then
-                        WORKSTRING1 = WORKSTRING1.Substring(WORKSTRING1.IndexOf(WORKSTRING) + WORKSTRING.Length)
-                        WORKSTRING = ">発行済株式数<" : HAKKOSUU = 文字列取得2(WORKSTRING1, WORKSTRING)
-                        WORKSTRING = ">配当利回り<" : HAITORIMAWARI = 文字列取得2(WORKSTRING1, WORKSTRING)
-                        WORKSTRING = ">1株配当<" : H1HAITO = 文字列取得2(WORKSTRING1, WORKSTRING)
-                        WORKSTRING = ">株価収益率<" : YUKARINEDAN = 文字列取得2(WORKSTRING1, WORKSTRING)
-                        WORKSTRING = ">1株利益<" : YASUNEDAN = 文字列取得2(WORKSTRING1, WORKSTRING)
-                        WORKSTRING1 = WORKSTRING1.Substring(WORKSTRING1.IndexOf(WORKSTRING) + WORKSTRING.Length)
-                        WORKSTRING = ">純資産倍率<" : YOSOGASAI = 文字列取得2(WORKSTRING1, WORKSTRING)
-                        WORKSTRING = ">1株株主資本<" : JTOKEI = 文字列取得2(WORKSTRING1, WORKSTRING)
-                        WORKSTRING = ">株主資本比率<" : D10KOUTAI = 文字列取得2(WORKSTRING1, WORKSTRING)
-                        WORKSTRING = ">株主資本利益率<" : D5KOUTAI = 文字列取得2(WORKSTRING1, WORKSTRING)
-                        WORKSTRING = ">総資産利益率<" : D75KOUTAI = 文字列取得2(WORKSTRING1, WORKSTRING)
-                        WORKSTRING = ">調整1株益<" : D2KOUTAI = 文字列取得2(WORKSTRING1, WORKSTRING)
-                        WORKSTRING = ">決算年月<" : D25KOUTAI = 文字列取得2(WORKSTRING1, WORKSTRING)
-                        WORKSTRING = ">単元株数<" : TANDOKU = 文字列取得2(WORKSTRING1, WORKSTRING)
-                    End If
+                        If I = 1 Then
+                            If WORKSTRING1.IndexOf("日本の証券市場はお休みです。") >= 0 Then
+                                お休みFLG = 1
+                            End If
+                        End If
 
-                    CODESTRING = CODESTRING & """" & MCODE & """,""" & MCODEY & """,""" & JYOHOCODE & """,""" & JYOHODATE & """,""" & JISIKA & ""","""
-                    CODESTRING = CODESTRING & NENDOKOUTAI & """,""" & URIKEHAI & """,""" & JYUSANPO & """,""" & URIWAZA & ""","""
-                    CODESTRING = CODESTRING & TANDOKUBAIKAI & """,""" & TANDOKUKOUWARI & """,""" & TANDOKUURIWARI & """,""" & TANDOKUKATUWARI & ""","""
-                    CODESTRING = CODESTRING & KIWARIAI & """,""" & KAIWARIAI & """,""" & HAKKOSUU & """,""" & HAITORIMAWARI & ""","""
-                    CODESTRING = CODESTRING & H1HAITO & """,""" & YUKARINEDAN & """,""" & YASUNEDAN & """,""" & YOSOGASAI & ""","""
-                    CODESTRING = CODESTRING & JTOKEI & """,""" & D10KOUTAI & """,""" & D5KOUTAI & """,""" & D75KOUTAI & ""","""
-                    CODESTRING = CODESTRING & D2KOUTAI & """,""" & D25KOUTAI & """,""" & TANDOKU & ""","""
-                    CODESTRING = CODESTRING & GYOSYU & """,""" & TOKU & """,""" & KESSAN & """,""" & TYUKANHAITO & """" & vbCrLf
+                        WORKSTRING = ">現在の日時：<" : JISIKA = 文字列取得2(WORKSTRING1, WORKSTRING)
+                        WORKSTRING1 = WORKSTRING1.Substring(WORKSTRING1.IndexOf(WORKSTRING) + WORKSTRING.Length)
+                        WORKSTRING = "ポートフォリオに追加"
+                        Try
+                            WORKSTRING1 = WORKSTRING1.Substring(0, WORKSTRING1.IndexOf(WORKSTRING))
+                        Catch ER1 As Exception
+                        End Try
+                        WORKSTRING = ">新規デザイン作成" : WORKSTRING1 = WORKSTRING1.Substring(WORKSTRING1.IndexOf(WORKSTRING) + WORKSTRING.Length)
+                        WORKSTRING = ">取引値<" : NENDOKOUTAI = 文字列取得2(WORKSTRING1, WORKSTRING)
+                        WORKSTRING1 = WORKSTRING1.Substring(WORKSTRING1.IndexOf(WORKSTRING) + WORKSTRING.Length)
+                        WORKSTRING = ">" : WORKSTRING1 = WORKSTRING1.Substring(WORKSTRING1.IndexOf(WORKSTRING) + WORKSTRING.Length)
+                        WORKSTRING = ">" : WORKSTRING1 = WORKSTRING1.Substring(WORKSTRING1.IndexOf(WORKSTRING) + WORKSTRING.Length)
+                        WORKSTRING = "<" : URIKEHAI = WORKSTRING1.Substring(0, WORKSTRING1.IndexOf(WORKSTRING))
+                        WORKSTRING = ">前日終値<" : JYUSANPO = 文字列取得2(WORKSTRING1, WORKSTRING)
+                        WORKSTRING1 = WORKSTRING1.Substring(WORKSTRING1.IndexOf(WORKSTRING) + WORKSTRING.Length)
+                        WORKSTRING = ">出来高<" : URIWAZA = 文字列取得2(WORKSTRING1, WORKSTRING)
+                        WORKSTRING = ">時価総額<" : TANDOKUBAIKAI = 文字列取得2(WORKSTRING1, WORKSTRING)
+                        WORKSTRING = ">始値<" : TANDOKUKOUWARI = 文字列取得2(WORKSTRING1, WORKSTRING)
+                        WORKSTRING = ">高値<" : TANDOKUURIWARI = 文字列取得2(WORKSTRING1, WORKSTRING)
+                        WORKSTRING = ">安値<" : TANDOKUKATUWARI = 文字列取得2(WORKSTRING1, WORKSTRING)
+                        WORKSTRING = ">売気配<" : KIWARIAI = 文字列取得2(WORKSTRING1, WORKSTRING)
+                        WORKSTRING = ">買気配<" : KAIWARIAI = 文字列取得2(WORKSTRING1, WORKSTRING)
+                        If JG = 0 Then
+                            WORKSTRING1 = WORKSTRING1.Substring(WORKSTRING1.IndexOf(WORKSTRING) + WORKSTRING.Length)
+                            WORKSTRING = ">発行済株式数<" : HAKKOSUU = 文字列取得2(WORKSTRING1, WORKSTRING)
+                            WORKSTRING = ">配当利回り<" : HAITORIMAWARI = 文字列取得2(WORKSTRING1, WORKSTRING)
+                            WORKSTRING = ">1株配当<" : H1HAITO = 文字列取得2(WORKSTRING1, WORKSTRING)
+                            WORKSTRING = ">株価収益率<" : YUKARINEDAN = 文字列取得2(WORKSTRING1, WORKSTRING)
+                            WORKSTRING = ">1株利益<" : YASUNEDAN = 文字列取得2(WORKSTRING1, WORKSTRING)
+                            WORKSTRING1 = WORKSTRING1.Substring(WORKSTRING1.IndexOf(WORKSTRING) + WORKSTRING.Length)
+                            WORKSTRING = ">純資産倍率<" : YOSOGASAI = 文字列取得2(WORKSTRING1, WORKSTRING)
+                            WORKSTRING = ">1株株主資本<" : JTOKEI = 文字列取得2(WORKSTRING1, WORKSTRING)
+                            WORKSTRING = ">株主資本比率<" : D10KOUTAI = 文字列取得2(WORKSTRING1, WORKSTRING)
+                            WORKSTRING = ">株主資本利益率<" : D5KOUTAI = 文字列取得2(WORKSTRING1, WORKSTRING)
+                            WORKSTRING = ">総資産利益率<" : D75KOUTAI = 文字列取得2(WORKSTRING1, WORKSTRING)
+                            WORKSTRING = ">調整1株益<" : D2KOUTAI = 文字列取得2(WORKSTRING1, WORKSTRING)
+                            WORKSTRING = ">決算年月<" : D25KOUTAI = 文字列取得2(WORKSTRING1, WORKSTRING)
+                            WORKSTRING = ">単元株数<" : TANDOKU = 文字列取得2(WORKSTRING1, WORKSTRING)
+                        End If
+
+                        CODESTRING = CODESTRING & """" & MCODE & """,""" & MCODEY & """,""" & JYOHOCODE & """,""" & JYOHODATE & """,""" & JISIKA & ""","""
+                        CODESTRING = CODESTRING & NENDOKOUTAI & """,""" & URIKEHAI & """,""" & JYUSANPO & """,""" & URIWAZA & ""","""
+                        CODESTRING = CODESTRING & TANDOKUBAIKAI & """,""" & TANDOKUKOUWARI & """,""" & TANDOKUURIWARI & """,""" & TANDOKUKATUWARI & ""","""
+                        CODESTRING = CODESTRING & KIWARIAI & """,""" & KAIWARIAI & """,""" & HAKKOSUU & """,""" & HAITORIMAWARI & ""","""
+                        CODESTRING = CODESTRING & H1HAITO & """,""" & YUKARINEDAN & """,""" & YASUNEDAN & """,""" & YOSOGASAI & ""","""
+                        CODESTRING = CODESTRING & JTOKEI & """,""" & D10KOUTAI & """,""" & D5KOUTAI & """,""" & D75KOUTAI & ""","""
+                        CODESTRING = CODESTRING & D2KOUTAI & """,""" & D25KOUTAI & """,""" & TANDOKU & ""","""
+                        CODESTRING = CODESTRING & GYOSYU & """,""" & TOKU & """,""" & KESSAN & """,""" & TYUKANHAITO & """" & vbCrLf
+                    Catch ER4 As Exception
+                    End Try
                 End If
                 System.Windows.Forms.Application.DoEvents()
             End While
@@ -1174,7 +1180,7 @@ Public Class Service1
                         Exit For
                     End If
                 Next
-                If JI = 0 Then Stop
+                If JI = 0 Then Continue While
                 FileClose(1)
                 HG = 0
                 Try
@@ -1904,11 +1910,11 @@ Public Class Service1
                     End If
                 End If
 
-                tcp1.Close()
                 TCPL1.Stop()
             Catch ER2
 
             Finally
+                If Not IsNothing(tcp1) Then tcp1.Close()
             End Try
 
             If STOPFLG = 1 Then Exit While

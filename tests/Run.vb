@@ -6,12 +6,18 @@ Public Class 運転
     Public ReadOnly FOLDER As String
     Private ReadOnly LOCKFILE As String
     Private ReadOnly PORT As Integer
+    Private ReadOnly PROXY As Integer
+    Private ReadOnly RELAY As System.Net.Sockets.TcpListener
     Private STUB As Process
     Private SERVICE As Process
 
     Shared Sub New()
         System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance)
     End Sub
+
+    ' Pages that the service gets in place of the stand-in's: a request holding a key gets its value as the page,
+    ' or, for Nothing, its connection closed unanswered (a failed download).
+    Public ReadOnly 差替 As New Dictionary(Of String, String)
 
     ' FROM: a data folder to copy (Nothing for an empty one); DATA: the stand-in's rows.
     Public Sub New(ByVal FROM As String, ByVal DATA As String())
@@ -34,6 +40,41 @@ Public Class 運転
         PSI.Environment("TZ") = "Asia/Tokyo"
         STUB = Process.Start(PSI)
         待つ(Function() 接続(PORT), 30)
+        RELAY = New System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0)
+        RELAY.Start() : PROXY = CType(RELAY.LocalEndpoint, System.Net.IPEndPoint).Port
+        Dim TH As New Threading.Thread(AddressOf 中継)
+        TH.IsBackground = True
+        TH.Start()
+    End Sub
+
+    ' The service's proxy: passes each request to the stand-in, but those of 差替. It ends when Dispose stops it.
+    Private Sub 中継()
+        While True
+            Dim C As System.Net.Sockets.TcpClient
+            Try
+                C = RELAY.AcceptTcpClient()
+            Catch ER1 As Exception
+                Return
+            End Try
+            Try
+                Dim S As System.Net.Sockets.NetworkStream = C.GetStream()
+                Dim R As New System.IO.StreamReader(S, System.Text.Encoding.ASCII)
+                Dim REQ As String = R.ReadLine()
+                While R.ReadLine() <> ""
+                End While
+                Dim KEY As String = 差替.Keys.FirstOrDefault(Function(K) REQ.Contains(K))
+                Dim ANSWER() As Byte = Nothing
+                If KEY Is Nothing Then
+                    ANSWER = 応答(REQ.Split(" "c)(1))
+                ElseIf 差替(KEY) IsNot Nothing Then
+                    Dim BODY() As Byte = System.Text.Encoding.GetEncoding(51932).GetBytes(差替(KEY))
+                    ANSWER = System.Text.Encoding.ASCII.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "Content-Length: " & BODY.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf).Concat(BODY).ToArray()
+                End If
+                If ANSWER IsNot Nothing Then S.Write(ANSWER, 0, ANSWER.Length)
+            Catch ER1 As Exception
+            End Try
+            C.Close()
+        End While
     End Sub
 
     ' Starts the service; its first answer to HALLO.
@@ -41,7 +82,7 @@ Public Class 運転
         Dim PSI As New ProcessStartInfo("xvfb-run", "-a mono-service --no-daemon -l:" & LOCKFILE & " -d:" & FOLDER & " """ & System.IO.Path.Combine(ROOT, "src", "bin", "Debug", "net48", "part.exe") & """")
         PSI.Environment("LANG") = "ja_JP.UTF-8"
         PSI.Environment("TZ") = "Asia/Tokyo"
-        PSI.Environment("http_proxy") = "http://127.0.0.1:" & PORT
+        PSI.Environment("http_proxy") = "http://127.0.0.1:" & PROXY
         SERVICE = Process.Start(PSI)
         Dim A As String = ""
         待つ(Function()
@@ -89,16 +130,21 @@ Public Class 運転
         Return R
     End Function
 
-    ' A page of the stand-in, asked as the service asks it (through the proxy).
+    ' A page of the stand-in.
     Public Function ページ(ByVal URL As String) As String
+        Dim T As String = System.Text.Encoding.GetEncoding(51932).GetString(応答(URL))
+        Return T.Substring(T.IndexOf(vbCrLf & vbCrLf) + 4)
+    End Function
+
+    ' The stand-in's whole answer, status line and headers too, asked as the service asks it (through the proxy).
+    Private Function 応答(ByVal URL As String) As Byte()
         Using C As New System.Net.Sockets.TcpClient("127.0.0.1", PORT)
             Dim S As System.Net.Sockets.NetworkStream = C.GetStream()
             Dim B() As Byte = System.Text.Encoding.ASCII.GetBytes("GET " & URL & " HTTP/1.1" & vbCrLf & "Host: " & New Uri(URL).Host & vbCrLf & vbCrLf)
             S.Write(B, 0, B.Length)
             Dim M As New System.IO.MemoryStream()
             S.CopyTo(M)
-            Dim T As String = System.Text.Encoding.GetEncoding(51932).GetString(M.ToArray())
-            Return T.Substring(T.IndexOf(vbCrLf & vbCrLf) + 4)
+            Return M.ToArray()
         End Using
     End Function
 
@@ -166,6 +212,7 @@ Public Class 運転
 
     Public Sub Dispose() Implements IDisposable.Dispose
         停止()
+        RELAY.Stop()
         If Not STUB.HasExited Then STUB.Kill()
         STUB.WaitForExit()
         System.IO.Directory.Delete(FOLDER, True)

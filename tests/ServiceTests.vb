@@ -110,6 +110,26 @@ Public Class 業務試験
         Assert.Equal(CStr(ROWS.Length), F.RUN.ファイル("system\環境設定ファイル.txt")(7))
     End Sub
 
+    ' A quote page that can't be had, or that comes in another layout, costs its own stock's market or info row only.
+    <Fact>
+    Public Sub 取れない頁や崩れた頁はその銘柄の行だけに響く()
+        Dim DATA() As String = 初回.試験データ().Concat({"3003|名無し商事|-|JASDAQ|卸売業|1990/04/02|事務用品の卸|3月|無|500|2000000|5|21.5|310.2|40.1%|6.9%|2.2%|21.0|2026年3月|100",
+                                                           "3005|無名工業|-|JASDAQ|機械|1991/10/01|小型ポンプ|3月|無|900|3000000|9|40.5|610.7|45.3%|6.6%|2.9%|40.0|2026年3月|100"
+                                                          }.Select(Function(R) R.Replace("|", vbTab))).ToArray()
+        Using RUN As New 運転(Nothing, DATA)
+            Const 混雑 As String = "<html><body>ただいま混み合っています。</body></html>"
+            RUN.差替("quote.yahoo.co.jp/q?s=3003 ") = Nothing
+            RUN.差替("quote.yahoo.co.jp/q?s=3005 ") = 混雑
+            RUN.差替("quote.yahoo.co.jp/q?s=7203.t&d=t ") = 混雑
+            RUN.開始()
+            RUN.完了待ち()
+            Dim LIST = RUN.ファイル("system\全銘柄リスト.txt").Skip(2).Select(Function(S) S.Split(","c)(0) & "," & S.Split(","c)(2)).ToArray()
+            Assert.Equal({"1301,東証1部", "1332,東証1部", "1332,大証1部", "2001,東証1部", "2418,JASDAQ", "3003,-", "3005,-", "6758,名証1部", "7203,東証1部", "9983,札証"}, LIST.Skip(3))
+            Dim INFO = RUN.ファイル("銘柄情報\銘柄情報.txt").Skip(2).Select(Function(S) S.Trim(""""c).Split(""",""")).Select(Function(D) D(0) & "," & D(2))
+            Assert.Equal(LIST.Where(Function(S) Not S.EndsWith(",-") And Not S.StartsWith("7203,")), INFO.Where(Function(S) Not S.EndsWith(",-")))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub 銘柄情報は一覧の行ごとに立て役の値を持つ()
         Dim INFO = F.RUN.ファイル("銘柄情報\銘柄情報.txt").Skip(2).Select(Function(S) S.Trim(""""c).Split(""",""")).ToArray()
