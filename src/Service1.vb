@@ -119,7 +119,6 @@ Public Class Service1
     Private THINFO2 As System.Threading.Thread = Nothing
     Private THINFO3 As System.Threading.Thread = Nothing
     Private THINFO4 As System.Threading.Thread = Nothing
-    Private THINFO5 As System.Threading.Thread = Nothing
 
     Private Sub PARASET()
         Dim ER1 As Exception
@@ -155,14 +154,12 @@ Public Class Service1
         Dim TT1 As Long
         Dim TT2 As Long
         Dim NN As Date
-        Dim KO As Integer
         Dim J As Integer
         Dim I3 As Integer
         Dim TT3 As Object
         Dim WORKSTRING1 As String
         Dim WORKSTRING As String
         Dim WORKSTRING2 As String
-        Dim CODE1 As String = ""
         Dim KABU1 As String = ""
         Dim CODESTRING As String = ""
         Dim WC As System.Net.WebClient
@@ -175,7 +172,6 @@ Public Class Service1
         Dim TOKU As String
         Dim KESSAN As String
         Dim TYUKANHAITO As String
-        Dim S1 As Integer = 0
 
         STOPFLG = 0
         TT2 = Environment.TickCount
@@ -191,7 +187,6 @@ Public Class Service1
 
         データ取得日時1 = Now
         データ取得完了日時1 = Now
-        S1 = 0
         Do
 
             TT1 = Environment.TickCount
@@ -369,21 +364,13 @@ Public Class Service1
 
     Private Sub 銘柄情報取得()
         Dim I As Integer
-        Dim J As Integer
         Dim K As Integer
         Dim TT2 As Long
-        Dim NN As Date
         Dim GG As Integer
         Dim TT1 As Long
-        Dim TT3 As Object
         Dim DD(1) As String
         Dim WORKSTRING1 As String = ""
         Dim WORKSTRING As String
-        Dim WORKSTRING2 As String
-        Dim CODE1 As String = ""
-        Dim KABU1 As String = ""
-        Dim KABU2 As String = ""
-        Dim KABU3 As String = ""
         Dim JD As Integer = 0
         Dim CODESTRING As String = ""
         Dim YAHOOCODE As String = ""
@@ -393,14 +380,10 @@ Public Class Service1
         Dim TOKU As String
         Dim KESSAN As String
         Dim TYUKANHAITO As String
-        Dim NAMESTRING As String
         Dim WC As System.Net.WebClient
         Dim URL1 As String
         Dim JG As Integer = 0
-        Dim ERRCNT As Integer = 0
         Dim MCODEY As String
-        Dim MSTRING1 As String
-        Dim MARKEY As String
         Dim HAKKOSUU As String
         Dim HAITORIMAWARI As String
         Dim H1HAITO As String
@@ -408,7 +391,6 @@ Public Class Service1
         Dim YASUNEDAN As String
         Dim YOSOGASAI As String
         Dim URIKEHAI As String
-        Dim KAIKEHAI As String
         Dim JTOKEI As String
         Dim NENDOKOUTAI As String
         Dim D2KOUTAI As String
@@ -416,13 +398,7 @@ Public Class Service1
         Dim D10KOUTAI As String
         Dim D25KOUTAI As String
         Dim D75KOUTAI As String
-        Dim R5KOUTAI As String
-        Dim R25KOUTAI As String
-        Dim DKENJYOU As String
         Dim TANDOKUBAIKAI As String
-        Dim JIKABOUTORYOKURITU As String
-        Dim JI5KA1HAI As String
-        Dim JITANDOKU As String
         Dim JISIKA As String
         Dim JYUSANPO As String
         Dim URIWAZA As String
@@ -435,14 +411,11 @@ Public Class Service1
         Dim MCODE As String
         Dim TI3 As Long
         Dim I11 As Integer
-        Dim JGK As Integer = 0
 
-        ERRCNT = 0
         I = 0
         K = 1
         TT2 = Environment.TickCount
 
-        Dim GJ As Integer = 0
         If 全銘柄数 = 0 Then 全銘柄数 = 5200
 
         GG = 全銘柄数
@@ -617,35 +590,19 @@ Public Class Service1
 
     End Sub
     Private Sub 時系列取得()
-        Dim I As Integer
-        Dim J As Integer
-        Dim K As Integer
         Dim TT5 As Long
-        Dim TT2 As Long
-        Dim NN As Date
         Dim GG As Integer
         Dim TT1 As Long
         Dim TT3 As Object
         Dim DD(1) As String
         Dim WORKSTRING1 As String = ""
         Dim WORKSTRING As String
-        Dim WORKSTRING2 As String
-        Dim CODE1 As String = ""
-        Dim KABU1 As String = ""
-        Dim KABU2 As String = ""
-        Dim KABU3 As String = ""
-        Dim JD As Integer = 0
-        Dim JD2 As Integer = 0
         Dim CODESTRING As String = ""
         Dim BASICSTRING As String = ""
-        Dim YAHOOCODE As String = ""
         Dim YAHOOCODE2 As String = ""
         Dim JYOHOCODE As String
-        Dim NAMESTRING As String
         Dim WC As System.Net.WebClient
         Dim URL1 As String
-        Dim JG As Integer = 0
-        Dim ERRCNT As Integer = 0
         Dim MCODEY As String
         Dim MCODE As String
         Dim TI2 As Date
@@ -670,7 +627,6 @@ Public Class Service1
         Dim MVOLUME() As Long
         Dim ER1 As Exception = Nothing
         Dim CODESTRING2 As String = ""
-        Dim TI5S As Date
         Dim JOK As Integer = 0
         Dim DDM2() As Date
         Dim WORKSTRING4 As String = ""
@@ -737,12 +693,9 @@ Public Class Service1
         Dim T1 As String = 時系列データフォルダ & "\"
         System.IO.Directory.CreateDirectory(T1)
 
-        Dim INFSTRING As String
-        Dim JD3 As Integer
         Dim GDATE As Date
         Dim GG1 As Integer = 0
         Dim GG3 As Integer = 1
-        Dim TT6 As Long
         Dim TI4 As String
         Dim TI1 As Date
         Dim TDark As Integer = 0
@@ -1045,9 +998,6 @@ Public Class Service1
     End Sub
 
     Private Sub 業種指標生成()
-        Dim I As Integer
-        Dim J As Integer
-        Dim K As Integer
         Dim DD(1) As String
         Dim CODESTRING As String = ""
         Dim YAHOOCODE2 As String = ""
@@ -1391,7 +1341,6 @@ Public Class Service1
         Dim RES As String : Dim FinfoCopy As System.IO.FileInfo : Dim ER1 As Exception
         Dim FileIDS As String
         Dim ZUJOU As String
-        Dim JI As Integer = 0
 
         For Each TI2 In JBOX3
             Try
@@ -1446,11 +1395,9 @@ Public Class Service1
     End Sub
 
     Sub THREADPROC1()
-        Dim FH(0) As Integer
         Dim DT1 As Date
         Dim DD As String
         Dim SS() As String
-        Dim DT2 As Date
         Dim JG3 As Boolean
         Dim JG4 As Boolean
         データ取得FLG1 = 0
@@ -1735,7 +1682,6 @@ Public Class Service1
     Sub THREADPROC3()
         Dim ER3 As Exception
         Dim DT2 As Date
-        Dim TT1 As Long
 
         If データ取得モード = 1 Then
             If お休みFLG = 1 Then データ取得FLG3 = 1 : Exit Sub
@@ -1851,15 +1797,12 @@ Public Class Service1
 
     Sub THREADPROC4()
 
-        Dim HTTPBAN As Integer = 1
         Dim TCPL1 As New System.Net.Sockets.TcpListener(PORTNO1)
-        Dim S1 As Integer
 
         Dim IAM2 As String
         Dim tcp1 As System.Net.Sockets.TcpClient
         Dim ns2 As System.Net.Sockets.NetworkStream
         Dim sr2 As System.IO.StreamReader
-        Dim sw2 As System.IO.StreamWriter
         Dim data2 As String
         Dim ER2 As Exception
 
@@ -1872,8 +1815,6 @@ Public Class Service1
                 data2 = sr2.ReadLine()
 
                 If data2 = "HALLO" Then
-                    HTTPBAN = HTTPBAN + 1
-
                     IAM2 = ""
                     If データ取得FLG1 = 0 Then
                         IAM2 = IAM2 & データ取得FLG1 & "," & データ取得完了日時1 & ","
