@@ -122,9 +122,7 @@ Public Class Service1
 
     Private Sub PARASET()
         Dim ER1 As Exception
-        Dim FH(0) As Integer
-        FH(0) = 1
-        FileClose(FH)
+        FileClose(1)
 
         Try
             FileOpen(1, MYPATH & "system\" & 環境設定ファイル, OpenMode.Output)
@@ -145,8 +143,7 @@ Public Class Service1
 
         End Try
 
-        FH(0) = 1
-        FileClose(FH)
+        FileClose(1)
     End Sub
 
     Private Sub 銘柄リスト取得()
@@ -1249,7 +1246,6 @@ Public Class Service1
     Private Sub 初期設定2()
         Dim DS As String
         Dim ER1 As Exception
-        Dim FH(0) As Integer
         Dim DS2 As String = 読込期間CODE
         MYPATH = System.Reflection.Assembly.GetExecutingAssembly.Location
 
@@ -1271,7 +1267,7 @@ Public Class Service1
         Catch ER1
         End Try
 
-        FH(0) = 1 : FileClose(FH)
+        FileClose(1)
 
         If 時系列データフォルダ = "" Then 時系列データフォルダ = MYPATH & "時系列"
 
@@ -1294,7 +1290,6 @@ Public Class Service1
     Private Sub 初期設定()
         Dim DS As String
         Dim ER1 As Exception
-        Dim FH(0) As Integer
         MYPATH = System.Reflection.Assembly.GetExecutingAssembly.Location
 
         If InStrRev(MYPATH, "\") > 0 Then
@@ -1315,7 +1310,7 @@ Public Class Service1
         Catch ER1
         End Try
 
-        FH(0) = 1 : FileClose(FH)
+        FileClose(1)
 
         If 時系列データフォルダ = "" Then 時系列データフォルダ = MYPATH & "時系列"
 
@@ -1323,10 +1318,6 @@ Public Class Service1
             System.IO.Directory.CreateDirectory(MYPATH & "system") : System.IO.Directory.CreateDirectory(MYPATH & "銘柄情報") : System.IO.Directory.CreateDirectory(時系列データフォルダ) : System.IO.Directory.CreateDirectory(時系列データフォルダ & "\1000") : System.IO.Directory.CreateDirectory(時系列データフォルダ & "\2000") : System.IO.Directory.CreateDirectory(時系列データフォルダ & "\3000") : System.IO.Directory.CreateDirectory(時系列データフォルダ & "\4000") : System.IO.Directory.CreateDirectory(時系列データフォルダ & "\5000") : System.IO.Directory.CreateDirectory(時系列データフォルダ & "\6000") : System.IO.Directory.CreateDirectory(時系列データフォルダ & "\7000") : System.IO.Directory.CreateDirectory(時系列データフォルダ & "\8000") : System.IO.Directory.CreateDirectory(時系列データフォルダ & "\9000") : VER1対策()
         Catch ER1
         End Try
-
-        If データ取得モード = 1 Then
-        Else
-        End If
 
         If ライセンス = 0 Then
             読込期間CODE = 1 : データ削除FLG = 1
