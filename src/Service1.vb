@@ -647,10 +647,10 @@ Public Class Service1
             TJ1 = DateAdd(DateInterval.Day, -1, TJ1)
         End If
 
-        If Weekday(TJ1, FirstDayOfWeek.Sunday) = 1 Then
+        If Weekday(TJ1, FirstDayOfWeek.Sunday) = vbSunday Then
             TJ1 = DateAdd(DateInterval.Day, -2, TJ1)
         Else
-            If Weekday(TJ1, FirstDayOfWeek.Sunday) = 7 Then
+            If Weekday(TJ1, FirstDayOfWeek.Sunday) = vbSaturday Then
                 TJ1 = DateAdd(DateInterval.Day, -1, TJ1)
             End If
         End If
