@@ -109,7 +109,7 @@ Public Class Service1
     Public 監視MODE As Integer = 0
 
     Public 環境設定ファイル As String = "環境設定ファイル.txt"
-    Public 全銘柄リストァイル As String = "全銘柄リスト.txt"
+    Public 全銘柄リストファイル As String = "全銘柄リスト.txt"
     Public 銘柄情報ファイル As String = "銘柄情報\銘柄情報.txt"
     Public 時系列データフォルダ As String = ""
     Public 全銘柄数 As Integer
@@ -333,7 +333,7 @@ Public Class Service1
             I3 = 0
             Do
                 Try
-                    FileOpen(1, MYPATH & "system\" & 全銘柄リストァイル, OpenMode.Output)
+                    FileOpen(1, MYPATH & "system\" & 全銘柄リストファイル, OpenMode.Output)
                     Print(1, "株エンジェル'ズ ハート 全銘柄リストファイル Ver20070308 by LANBERIA Design" & vbCrLf)
                     Print(1, "取得日時 " & データ取得日時1 & vbCrLf)
                     Print(1, "998407,日経平均株価,大証,-,-,-,-,-" & vbCrLf)
@@ -420,7 +420,7 @@ Public Class Service1
         データ取得完了日時2 = Now
         Try
             FileClose(2)
-            FileOpen(2, MYPATH & "system\J" & 全銘柄リストァイル, OpenMode.Input)
+            FileOpen(2, MYPATH & "system\J" & 全銘柄リストファイル, OpenMode.Input)
             WORKSTRING1 = LineInput(2)
             WORKSTRING1 = LineInput(2)
 
@@ -582,7 +582,7 @@ Public Class Service1
 
         FileClose(2)
         データ取得完了日時2 = Now
-        System.IO.File.Delete(MYPATH & "system\J" & 全銘柄リストァイル)
+        System.IO.File.Delete(MYPATH & "system\J" & 全銘柄リストファイル)
         データ取得FLG2 = 1
 
     End Sub
@@ -708,7 +708,7 @@ Public Class Service1
         LOGOUT("JMAX " & GG2)
         Try
             FileClose(3)
-            FileOpen(3, MYPATH & "system\T" & 全銘柄リストァイル, OpenMode.Input)
+            FileOpen(3, MYPATH & "system\T" & 全銘柄リストファイル, OpenMode.Input)
             WORKSTRING1 = LineInput(3)
             WORKSTRING1 = LineInput(3)
 
@@ -991,7 +991,7 @@ Public Class Service1
         FileClose(4)
         CODESTRING2 = "" : 業種指標生成()
         データ取得完了日時3 = GDATE : データ取得日時3 = GDATE : PARASET()
-        System.IO.File.Delete(MYPATH & "system\T" & 全銘柄リストァイル) : データ取得FLG3 = 1 : LOGOUT("時系列END " & Now)
+        System.IO.File.Delete(MYPATH & "system\T" & 全銘柄リストファイル) : データ取得FLG3 = 1 : LOGOUT("時系列END " & Now)
     End Sub
 
     Private Sub 業種指標生成()
@@ -1082,7 +1082,7 @@ Public Class Service1
         Next
 
         Try
-            FileClose(3) : FileOpen(3, MYPATH & "system\T" & 全銘柄リストァイル, OpenMode.Input) : CODESTRING = LineInput(3) : CODESTRING = LineInput(3) : CODESTRING = LineInput(3) : CODESTRING = LineInput(3) : CODESTRING = LineInput(3)
+            FileClose(3) : FileOpen(3, MYPATH & "system\T" & 全銘柄リストファイル, OpenMode.Input) : CODESTRING = LineInput(3) : CODESTRING = LineInput(3) : CODESTRING = LineInput(3) : CODESTRING = LineInput(3) : CODESTRING = LineInput(3)
 
             While Not EOF(3)
                 If STOPFLG = 1 Then Exit While
@@ -1393,9 +1393,9 @@ Public Class Service1
         Dim JG4 As Boolean
         データ取得FLG1 = 0
 
-        If System.IO.File.Exists(MYPATH & "system\" & 全銘柄リストァイル) Then
+        If System.IO.File.Exists(MYPATH & "system\" & 全銘柄リストファイル) Then
             Try
-                FileOpen(1, MYPATH & "system\" & 全銘柄リストァイル, OpenMode.Input) : DD = LineInput(1)
+                FileOpen(1, MYPATH & "system\" & 全銘柄リストファイル, OpenMode.Input) : DD = LineInput(1)
                 If DD.IndexOf("株エンジェル'ズ ハート 全銘柄リストファイル") >= 0 Then
                     DD = LineInput(1) : SS = Split(DD, " ") : データ取得日時1 = SS(1) & " " & SS(2)
                     DT1 = DateSerial(DatePart(DateInterval.Year, データ取得日時1, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1), DatePart(DateInterval.Month, データ取得日時1, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1), DatePart(DateInterval.Day, データ取得日時1, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1))
@@ -1656,7 +1656,7 @@ Public Class Service1
         Do While データ取得FLG2 = 0
 
             Try
-                System.IO.File.Copy(MYPATH & "system\" & 全銘柄リストァイル, MYPATH & "system\J" & 全銘柄リストァイル, True)
+                System.IO.File.Copy(MYPATH & "system\" & 全銘柄リストファイル, MYPATH & "system\J" & 全銘柄リストファイル, True)
 
                 銘柄情報取得()
                 If STOPFLG = 1 Then Exit Sub
@@ -1771,7 +1771,7 @@ Public Class Service1
             LOGOUT("TH3 " & Now)
 
             Try
-                System.IO.File.Copy(MYPATH & "system\" & 全銘柄リストァイル, MYPATH & "system\T" & 全銘柄リストァイル, True)
+                System.IO.File.Copy(MYPATH & "system\" & 全銘柄リストファイル, MYPATH & "system\T" & 全銘柄リストファイル, True)
 
                 時系列取得()
                 If STOPFLG = 1 Then Exit Do
