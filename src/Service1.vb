@@ -49,7 +49,7 @@ Public Class Service1
 
 #End Region
 
-    Public Structure PREPRE株配列1
+    Public Structure 日足配列
         Dim 終値 As Double
         Dim 始値 As Double
         Dim 高値 As Double
@@ -58,12 +58,12 @@ Public Class Service1
         Dim 日付 As Date
     End Structure
 
-    Public Structure PREPRE株配列
+    Public Structure 銘柄配列
         Dim Code As Long
         Dim 銘称 As String
         Dim 市場R As String
         Dim 業種 As String
-        Dim 日足() As PREPRE株配列1
+        Dim 日足() As 日足配列
         Dim 日足数 As Integer
     End Structure
 
@@ -1016,7 +1016,7 @@ Public Class Service1
         Dim CHOSEINE As Long
         Dim BAIRITU As Single
 
-        Dim GI2() As PREPRE株配列 = Nothing
+        Dim GI2() As 銘柄配列 = Nothing
         Dim GI4() As 業種母数配列 = Nothing
         Dim GI5() As 業種配列配列 = Nothing
         Dim GI7 As Integer = 34
