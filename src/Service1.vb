@@ -687,15 +687,15 @@ Public Class Service1
 
         STOPFLG = 0
 
-        Dim T1 As String = 時系列データフォルダ & "\"
-        System.IO.Directory.CreateDirectory(T1)
+        Dim 時系列パス As String = 時系列データフォルダ & "\"
+        System.IO.Directory.CreateDirectory(時系列パス)
 
         Dim GDATE As Date
         Dim GG1 As Integer = 0
         Dim GG3 As Integer = 1
         Dim TI4 As String
         Dim TI1 As Date
-        Dim TDark As Integer = 0
+        Dim 分割FLG As Integer = 0
 
         TT5 = Environment.TickCount
         GDATE = Now
@@ -766,7 +766,7 @@ Public Class Service1
 
                     If MCODE > 9999 Then WORKSTRING4 = ""
 
-                    FileOpen(4, T1 & WORKSTRING4 & MCODE & YAHOOCODE2 & ".txt", OpenMode.Input) : CODESTRING2 = LineInput(4) : DD = Split(CODESTRING2, ",")
+                    FileOpen(4, 時系列パス & WORKSTRING4 & MCODE & YAHOOCODE2 & ".txt", OpenMode.Input) : CODESTRING2 = LineInput(4) : DD = Split(CODESTRING2, ",")
                     HK1 = DD(0) : BASICSTRING = CODESTRING2 & vbCrLf : TI2 = DD(0)
                     While Not EOF(4)
                         CODESTRING2 = LineInput(4) : DD = Split(CODESTRING2, ",") : TI3 = DD(0)
@@ -822,7 +822,7 @@ Public Class Service1
 
                 If JOK = 1 Then
                     Try
-                        FileOpen(4, T1 & WORKSTRING4 & MCODE & YAHOOCODE2 & ".txt", OpenMode.Output)
+                        FileOpen(4, 時系列パス & WORKSTRING4 & MCODE & YAHOOCODE2 & ".txt", OpenMode.Output)
                         Print(4, DATASTRING) : FileClose(4)
                     Catch ER1
                     End Try
@@ -833,7 +833,7 @@ Public Class Service1
                 LOGOUT("暫定開始日(2) " & DDM(2))
                 LOGOUT("暫定完了日(1) " & DDM2(1))
                 LOGOUT("暫定完了日(2) " & DDM2(2))
-                TDark = 0
+                分割FLG = 0
 
                 CODESTRING = ""
                 JI4 = 0
@@ -915,9 +915,9 @@ Public Class Service1
                                         YATOTUADJ(JI) = YATOTU(JI)
                                     End If
                                     If JK3 = 1 Then
-                                        If TDark = 0 Then
+                                        If 分割FLG = 0 Then
                                             If YATOTUADJ(JI) <> YATOTU(JI) Then
-                                                TDark = 1
+                                                分割FLG = 1
                                             End If
                                         End If
                                     End If
@@ -938,7 +938,7 @@ Public Class Service1
 
                     End If
 
-                    If TDark = 1 Then
+                    If 分割FLG = 1 Then
                         DDM(2) = DateAdd(DateInterval.Day, -1, DDM2(1))
                         DDM2(2) = JI2
                         DATASTRING = ""
@@ -953,13 +953,13 @@ Public Class Service1
 
                 Next
 
-                TDark = 0 : JG2 = 0
+                分割FLG = 0 : JG2 = 0
                 FileClose(4)
                 If JI4 = 1 Then
                     Do
                         If STOPFLG = 1 Then Exit Do
                         Try
-                            FileOpen(4, T1 & WORKSTRING4 & MCODE & YAHOOCODE2 & ".txt", OpenMode.Output) : Print(4, CODESTRING)
+                            FileOpen(4, 時系列パス & WORKSTRING4 & MCODE & YAHOOCODE2 & ".txt", OpenMode.Output) : Print(4, CODESTRING)
                             Exit Do
                         Catch ER1
                             TI1 = Now
@@ -1070,8 +1070,8 @@ Public Class Service1
 
         ReDim Preserve GI4(GI7)
 
-        Dim GTHAT As String = 時系列データフォルダ & "\"
-        System.IO.Directory.CreateDirectory(GTHAT)
+        Dim 時系列パス As String = 時系列データフォルダ & "\"
+        System.IO.Directory.CreateDirectory(時系列パス)
 
         GJ2 = 0
         For GJ1 = 1 To GI7
@@ -1132,7 +1132,7 @@ Public Class Service1
                 HG = 0
                 Try
                     WORKSTRING4 = Trim(Int(MCODE / 1000) * 1000) & "\" : If MCODE > 9999 Then WORKSTRING4 = ""
-                    FileOpen(1, GTHAT & WORKSTRING4 & MCODE & YAHOOCODE2 & ".txt", OpenMode.Input)
+                    FileOpen(1, 時系列パス & WORKSTRING4 & MCODE & YAHOOCODE2 & ".txt", OpenMode.Input)
                     HG = 0
 
                     While Not EOF(1)
@@ -1227,7 +1227,7 @@ Public Class Service1
         For GJ1 = 1 To GI7
 
             MCODE = 10000 + GJ1
-            FileOpen(1, GTHAT & Trim(MCODE) & ".txt", OpenMode.Output)
+            FileOpen(1, 時系列パス & Trim(MCODE) & ".txt", OpenMode.Output)
 
             For GJ3 = 1 To GI2(GJ1).日足数
                 CODESTRING = "" : CODESTRING = CODESTRING & GI2(GJ1).日足(GJ3).日付 & ","
