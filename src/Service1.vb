@@ -384,27 +384,27 @@ Public Class Service1
         Dim HAKKOSUU As String
         Dim HAITORIMAWARI As String
         Dim H1HAITO As String
-        Dim YUKARINEDAN As String
-        Dim YASUNEDAN As String
-        Dim YOSOGASAI As String
+        Dim KABUKASYUEKIRITU As String
+        Dim H1RIEKI As String
+        Dim JYUNSISANBAIRITU As String
+        Dim TORIHIKINE As String
+        Dim H1KABUNUSISIHON As String
+        Dim TORIHIKIJIKOKU As String
+        Dim TYOUSEI1KABUEKI As String
+        Dim KABUNUSISIHONRIEKIRITU As String
+        Dim KABUNUSISIHONHIRITU As String
+        Dim KESSANNENGETU As String
+        Dim SOUSISANRIEKIRITU As String
+        Dim JIKASOUGAKU As String
+        Dim NITIJI As String
+        Dim ZENJITUOWARINE As String
+        Dim DEKIDAKA As String
+        Dim HAJIMENE As String
+        Dim TAKANE As String
+        Dim YASUNE As String
         Dim URIKEHAI As String
-        Dim JTOKEI As String
-        Dim NENDOKOUTAI As String
-        Dim D2KOUTAI As String
-        Dim D5KOUTAI As String
-        Dim D10KOUTAI As String
-        Dim D25KOUTAI As String
-        Dim D75KOUTAI As String
-        Dim TANDOKUBAIKAI As String
-        Dim JISIKA As String
-        Dim JYUSANPO As String
-        Dim URIWAZA As String
-        Dim TANDOKUKOUWARI As String
-        Dim TANDOKUURIWARI As String
-        Dim TANDOKUKATUWARI As String
-        Dim KIWARIAI As String
-        Dim KAIWARIAI As String
-        Dim TANDOKU As String
+        Dim KAIKEHAI As String
+        Dim TANGENKABUSUU As String
         Dim MCODE As String
         Dim TI3 As Long
         Dim I11 As Integer
@@ -491,7 +491,7 @@ Public Class Service1
                             End If
                         End If
 
-                        WORKSTRING = ">現在の日時：<" : JISIKA = 文字列取得2(WORKSTRING1, WORKSTRING)
+                        WORKSTRING = ">現在の日時：<" : NITIJI = 文字列取得2(WORKSTRING1, WORKSTRING)
                         WORKSTRING1 = WORKSTRING1.Substring(WORKSTRING1.IndexOf(WORKSTRING) + WORKSTRING.Length)
                         WORKSTRING = "ポートフォリオに追加"
                         Try
@@ -499,45 +499,45 @@ Public Class Service1
                         Catch ER1 As Exception
                         End Try
                         WORKSTRING = ">新規デザイン作成" : WORKSTRING1 = WORKSTRING1.Substring(WORKSTRING1.IndexOf(WORKSTRING) + WORKSTRING.Length)
-                        WORKSTRING = ">取引値<" : NENDOKOUTAI = 文字列取得2(WORKSTRING1, WORKSTRING)
+                        WORKSTRING = ">取引値<" : TORIHIKIJIKOKU = 文字列取得2(WORKSTRING1, WORKSTRING)
                         WORKSTRING1 = WORKSTRING1.Substring(WORKSTRING1.IndexOf(WORKSTRING) + WORKSTRING.Length)
                         WORKSTRING = ">" : WORKSTRING1 = WORKSTRING1.Substring(WORKSTRING1.IndexOf(WORKSTRING) + WORKSTRING.Length)
                         WORKSTRING = ">" : WORKSTRING1 = WORKSTRING1.Substring(WORKSTRING1.IndexOf(WORKSTRING) + WORKSTRING.Length)
-                        WORKSTRING = "<" : URIKEHAI = WORKSTRING1.Substring(0, WORKSTRING1.IndexOf(WORKSTRING))
-                        WORKSTRING = ">前日終値<" : JYUSANPO = 文字列取得2(WORKSTRING1, WORKSTRING)
+                        WORKSTRING = "<" : TORIHIKINE = WORKSTRING1.Substring(0, WORKSTRING1.IndexOf(WORKSTRING))
+                        WORKSTRING = ">前日終値<" : ZENJITUOWARINE = 文字列取得2(WORKSTRING1, WORKSTRING)
                         WORKSTRING1 = WORKSTRING1.Substring(WORKSTRING1.IndexOf(WORKSTRING) + WORKSTRING.Length)
-                        WORKSTRING = ">出来高<" : URIWAZA = 文字列取得2(WORKSTRING1, WORKSTRING)
-                        WORKSTRING = ">時価総額<" : TANDOKUBAIKAI = 文字列取得2(WORKSTRING1, WORKSTRING)
-                        WORKSTRING = ">始値<" : TANDOKUKOUWARI = 文字列取得2(WORKSTRING1, WORKSTRING)
-                        WORKSTRING = ">高値<" : TANDOKUURIWARI = 文字列取得2(WORKSTRING1, WORKSTRING)
-                        WORKSTRING = ">安値<" : TANDOKUKATUWARI = 文字列取得2(WORKSTRING1, WORKSTRING)
-                        WORKSTRING = ">売気配<" : KIWARIAI = 文字列取得2(WORKSTRING1, WORKSTRING)
-                        WORKSTRING = ">買気配<" : KAIWARIAI = 文字列取得2(WORKSTRING1, WORKSTRING)
+                        WORKSTRING = ">出来高<" : DEKIDAKA = 文字列取得2(WORKSTRING1, WORKSTRING)
+                        WORKSTRING = ">時価総額<" : JIKASOUGAKU = 文字列取得2(WORKSTRING1, WORKSTRING)
+                        WORKSTRING = ">始値<" : HAJIMENE = 文字列取得2(WORKSTRING1, WORKSTRING)
+                        WORKSTRING = ">高値<" : TAKANE = 文字列取得2(WORKSTRING1, WORKSTRING)
+                        WORKSTRING = ">安値<" : YASUNE = 文字列取得2(WORKSTRING1, WORKSTRING)
+                        WORKSTRING = ">売気配<" : URIKEHAI = 文字列取得2(WORKSTRING1, WORKSTRING)
+                        WORKSTRING = ">買気配<" : KAIKEHAI = 文字列取得2(WORKSTRING1, WORKSTRING)
                         If JG = 0 Then
                             WORKSTRING1 = WORKSTRING1.Substring(WORKSTRING1.IndexOf(WORKSTRING) + WORKSTRING.Length)
                             WORKSTRING = ">発行済株式数<" : HAKKOSUU = 文字列取得2(WORKSTRING1, WORKSTRING)
                             WORKSTRING = ">配当利回り<" : HAITORIMAWARI = 文字列取得2(WORKSTRING1, WORKSTRING)
                             WORKSTRING = ">1株配当<" : H1HAITO = 文字列取得2(WORKSTRING1, WORKSTRING)
-                            WORKSTRING = ">株価収益率<" : YUKARINEDAN = 文字列取得2(WORKSTRING1, WORKSTRING)
-                            WORKSTRING = ">1株利益<" : YASUNEDAN = 文字列取得2(WORKSTRING1, WORKSTRING)
+                            WORKSTRING = ">株価収益率<" : KABUKASYUEKIRITU = 文字列取得2(WORKSTRING1, WORKSTRING)
+                            WORKSTRING = ">1株利益<" : H1RIEKI = 文字列取得2(WORKSTRING1, WORKSTRING)
                             WORKSTRING1 = WORKSTRING1.Substring(WORKSTRING1.IndexOf(WORKSTRING) + WORKSTRING.Length)
-                            WORKSTRING = ">純資産倍率<" : YOSOGASAI = 文字列取得2(WORKSTRING1, WORKSTRING)
-                            WORKSTRING = ">1株株主資本<" : JTOKEI = 文字列取得2(WORKSTRING1, WORKSTRING)
-                            WORKSTRING = ">株主資本比率<" : D10KOUTAI = 文字列取得2(WORKSTRING1, WORKSTRING)
-                            WORKSTRING = ">株主資本利益率<" : D5KOUTAI = 文字列取得2(WORKSTRING1, WORKSTRING)
-                            WORKSTRING = ">総資産利益率<" : D75KOUTAI = 文字列取得2(WORKSTRING1, WORKSTRING)
-                            WORKSTRING = ">調整1株益<" : D2KOUTAI = 文字列取得2(WORKSTRING1, WORKSTRING)
-                            WORKSTRING = ">決算年月<" : D25KOUTAI = 文字列取得2(WORKSTRING1, WORKSTRING)
-                            WORKSTRING = ">単元株数<" : TANDOKU = 文字列取得2(WORKSTRING1, WORKSTRING)
+                            WORKSTRING = ">純資産倍率<" : JYUNSISANBAIRITU = 文字列取得2(WORKSTRING1, WORKSTRING)
+                            WORKSTRING = ">1株株主資本<" : H1KABUNUSISIHON = 文字列取得2(WORKSTRING1, WORKSTRING)
+                            WORKSTRING = ">株主資本比率<" : KABUNUSISIHONHIRITU = 文字列取得2(WORKSTRING1, WORKSTRING)
+                            WORKSTRING = ">株主資本利益率<" : KABUNUSISIHONRIEKIRITU = 文字列取得2(WORKSTRING1, WORKSTRING)
+                            WORKSTRING = ">総資産利益率<" : SOUSISANRIEKIRITU = 文字列取得2(WORKSTRING1, WORKSTRING)
+                            WORKSTRING = ">調整1株益<" : TYOUSEI1KABUEKI = 文字列取得2(WORKSTRING1, WORKSTRING)
+                            WORKSTRING = ">決算年月<" : KESSANNENGETU = 文字列取得2(WORKSTRING1, WORKSTRING)
+                            WORKSTRING = ">単元株数<" : TANGENKABUSUU = 文字列取得2(WORKSTRING1, WORKSTRING)
                         End If
 
-                        CODESTRING = CODESTRING & """" & MCODE & """,""" & MCODEY & """,""" & JYOHOCODE & """,""" & JYOHODATE & """,""" & JISIKA & ""","""
-                        CODESTRING = CODESTRING & NENDOKOUTAI & """,""" & URIKEHAI & """,""" & JYUSANPO & """,""" & URIWAZA & ""","""
-                        CODESTRING = CODESTRING & TANDOKUBAIKAI & """,""" & TANDOKUKOUWARI & """,""" & TANDOKUURIWARI & """,""" & TANDOKUKATUWARI & ""","""
-                        CODESTRING = CODESTRING & KIWARIAI & """,""" & KAIWARIAI & """,""" & HAKKOSUU & """,""" & HAITORIMAWARI & ""","""
-                        CODESTRING = CODESTRING & H1HAITO & """,""" & YUKARINEDAN & """,""" & YASUNEDAN & """,""" & YOSOGASAI & ""","""
-                        CODESTRING = CODESTRING & JTOKEI & """,""" & D10KOUTAI & """,""" & D5KOUTAI & """,""" & D75KOUTAI & ""","""
-                        CODESTRING = CODESTRING & D2KOUTAI & """,""" & D25KOUTAI & """,""" & TANDOKU & ""","""
+                        CODESTRING = CODESTRING & """" & MCODE & """,""" & MCODEY & """,""" & JYOHOCODE & """,""" & JYOHODATE & """,""" & NITIJI & ""","""
+                        CODESTRING = CODESTRING & TORIHIKIJIKOKU & """,""" & TORIHIKINE & """,""" & ZENJITUOWARINE & """,""" & DEKIDAKA & ""","""
+                        CODESTRING = CODESTRING & JIKASOUGAKU & """,""" & HAJIMENE & """,""" & TAKANE & """,""" & YASUNE & ""","""
+                        CODESTRING = CODESTRING & URIKEHAI & """,""" & KAIKEHAI & """,""" & HAKKOSUU & """,""" & HAITORIMAWARI & ""","""
+                        CODESTRING = CODESTRING & H1HAITO & """,""" & KABUKASYUEKIRITU & """,""" & H1RIEKI & """,""" & JYUNSISANBAIRITU & ""","""
+                        CODESTRING = CODESTRING & H1KABUNUSISIHON & """,""" & KABUNUSISIHONHIRITU & """,""" & KABUNUSISIHONRIEKIRITU & """,""" & SOUSISANRIEKIRITU & ""","""
+                        CODESTRING = CODESTRING & TYOUSEI1KABUEKI & """,""" & KESSANNENGETU & """,""" & TANGENKABUSUU & ""","""
                         CODESTRING = CODESTRING & GYOSYU & """,""" & TOKU & """,""" & KESSAN & """,""" & TYUKANHAITO & """" & vbCrLf
                     Catch ER4 As Exception
                     End Try
