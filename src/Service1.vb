@@ -437,7 +437,7 @@ Public Class Service1
                     If JYOHOCODE.IndexOf("東") >= 0 Then
                         YAHOOCODE = "t"
                     Else
-                        If JYOHOCODE.IndexOf("マザーズ") >= 0 Or JYOHOCODE.IndexOf("マザーズ") >= 0 Then
+                        If JYOHOCODE.IndexOf("マザーズ") >= 0 Then
                             YAHOOCODE = "t"
                         Else
                             If JYOHOCODE.IndexOf("札") >= 0 Then
